@@ -344,13 +344,13 @@ Imports Microsoft.Win32
     Public Function GetMCEVersionName(ByVal iMCEVersion As Single) As String
         Dim VersionName As String = "Media Center Not Available"
         Select Case iMCEVersion
+            Case vers_MCE2004, vers_MCE2004B
+                VersionName = "Windows XP Media Center Edition 2004"
             Case vers_MCE2002 To vers_MCE2004
                 ' A version of 0 falls in this range but keeps the "not available" name.
                 If iMCEVersion > 0.0 Then
                     VersionName = "Windows XP Media Center Edition 2002"
                 End If
-            Case vers_MCE2004, vers_MCE2004B
-                VersionName = "Windows XP Media Center Edition 2004"
             Case vers_MCE2005
                 VersionName = "Windows XP Media Center Edition 2005 (No Rollups Installed)"
             Case vers_MCE2005RU1
