@@ -198,9 +198,10 @@ namespace MediaCenter.SilentPC
         private void MsgForm_Load(object sender, System.EventArgs e) 
         {       
             // The form only exists to own a window handle for messages, so it is never shown.
+            // ShowInTaskbar recreates the handle, so it comes first: after Minimized it hangs Mono.
+            ShowInTaskbar=false;
             WindowState = FormWindowState.Minimized;
             Visible = false;
-            ShowInTaskbar=false;
 
             // Get the old style of form window                                      
             // Then add ToolWindow style to the old.
