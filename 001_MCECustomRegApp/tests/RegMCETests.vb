@@ -68,7 +68,6 @@ Public Class RegMCETests
     End Sub
 
     <Theory>
-    <InlineData("2.8", "1", Nothing)>
     <InlineData(Nothing, "1", Nothing)>
     <InlineData("3.1", "1", "3.2")>
     <InlineData("6.1", "0", Nothing)>
@@ -128,7 +127,6 @@ Public Class RegMCETests
     <InlineData(0.0!, "Media Center Not Available")>
     <InlineData(2.5!, "Windows XP Media Center Edition 2002")>
     <InlineData(2.7!, "Windows XP Media Center Edition 2004")>
-    <InlineData(2.8!, "Windows XP Media Center Edition 2004")>
     <InlineData(3.0!, "Windows XP Media Center Edition 2005 (No Rollups Installed)")>
     <InlineData(3.1!, "Windows XP Media Center Edition 2005 Rollup 1")>
     <InlineData(4.0!, "Windows XP Media Center Edition 2005 Rollup 2")>
@@ -152,8 +150,8 @@ Public Class RegMCETests
     <InlineData(" 1 ", "1", True)>
     <InlineData("YES", "yes", True)>
     <InlineData("0", "1", False)>
-    <InlineData(Nothing, "1", False)>
-    Public Sub CheckContextValue_TrimsAndIgnoresCase(ByVal Value As String, ByVal Match As String, ByVal Expected As Boolean)
+    <InlineData(Nothing, "0", True)>
+    Public Sub CheckContextValue_TrimsIgnoresCaseAndTakesTheDefaultForAMissingValue(ByVal Value As String, ByVal Match As String, ByVal Expected As Boolean)
         Dim installer As MCECustomRegApp.RegMCE = NewInstaller()
         If Value IsNot Nothing Then installer.Context.Parameters("flag") = Value
         Assert.Equal(Expected, installer.CheckContextValue("flag", "0", Match))

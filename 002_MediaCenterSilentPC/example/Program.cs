@@ -41,8 +41,7 @@ namespace MediaCenter.SilentPC.Example
                 // Gives the display thread, which polls every 100 ms, time to show it.
                 Thread.Sleep(300);
             }
-            Stop();
-            return 0;
+            return Stop() ? 0 : 1;
         }
 
         /// <summary>Initializes and launches the add-in, and waits for its message window.</summary>
@@ -51,6 +50,7 @@ namespace MediaCenter.SilentPC.Example
             m_oAddIn = new MCEAddIn();
             m_oAddIn.Initialize(new Hashtable(), new Hashtable());
             m_launcher = new Thread(() => m_oAddIn.Launch(new AddInHost()));
+            m_launcher.IsBackground = true;
             m_launcher.Start();
             while (m_oForm == null)
             {
@@ -89,11 +89,11 @@ namespace MediaCenter.SilentPC.Example
             }));
         }
 
-        /// <summary>Uninitializes the add-in and waits for Launch to return.</summary>
-        public static void Stop()
+        /// <summary>Uninitializes the add-in and tells whether Launch returned within 10 seconds.</summary>
+        public static bool Stop()
         {
             m_oAddIn.Uninitialize();
-            m_launcher.Join();
+            return m_launcher.Join(10000);
         }
     }
 }

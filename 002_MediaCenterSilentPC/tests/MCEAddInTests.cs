@@ -96,10 +96,9 @@ namespace MediaCenter.SilentPC.Tests
             oStart.RedirectStandardOutput = true;
             using (Process oHost = Process.Start(oStart))
             {
-                string sOutput = oHost.StandardOutput.ReadToEnd();
                 Assert.True(oHost.WaitForExit(30000));
                 Assert.Equal(0, oHost.ExitCode);
-                Assert.Equal(DialogLine("Quiet", "Fans slowed", "Silent.png") + "Application closed\n", sOutput);
+                Assert.Equal(DialogLine("Quiet", "Fans slowed", "Silent.png") + "Application closed\n", oHost.StandardOutput.ReadToEnd());
             }
         }
     }
