@@ -59,7 +59,7 @@ namespace MediaCenter.SilentPC
         public void Launch(AddInHost oAddInHost)
         {
             RegistryKey objKey = Registry.LocalMachine.OpenSubKey(
-                                        "Software\\BRIVERIA\\ehome", true);
+                                        "Software\\BRIVERIA\\ehome");
 
             m_sPath = objKey.GetValue("InstalledPath").ToString();
 
