@@ -63,7 +63,7 @@ namespace MediaCenter.SilentPC
 
             m_sPath = objKey.GetValue("InstalledPath").ToString();
 
-            Registry.LocalMachine.Close();
+            objKey.Close();
 
             m_shower = new Thread(new ThreadStart(ShowDialog));
             m_shower.Start();
