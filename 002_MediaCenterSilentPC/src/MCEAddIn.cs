@@ -77,22 +77,14 @@ namespace MediaCenter.SilentPC
 
         /// <summary>
         /// Called on the UI thread from WndProc; the display thread reads these values under the
-        /// same locks.
+        /// same lock.
         /// </summary>
         public void SwitchState(int nSilent, string sCaption, string sContent)
         {
             lock (m_oState)
             {
                 m_nState = nSilent;
-            }
-
-            lock (m_sCaption)
-            {
                 m_sCaption = sCaption;
-            }
-
-            lock (m_sContent)
-            {
                 m_sContent = sContent;
             }
         }
@@ -106,26 +98,20 @@ namespace MediaCenter.SilentPC
 
             while (!m_blExit) 
             {
-                // Take the pending state and reset it to none in one step, so each message shows
-                // one dialog; if several messages arrive between polls, only the latest is shown.
+                // Take the pending state with its caption and content and reset it to none in one
+                // step, so each message shows one dialog; if several messages arrive between polls,
+                // only the latest is shown.
                 lock (m_oState)
                 {
                     nState = m_nState;
                     m_nState = STATE_NONE;
+                    sCaption = m_sCaption;
+                    sContent = m_sContent;
                 }
 
                 if (nState != STATE_NONE)
                 {
                     IEnumerable oButtons = new Object[] { 1 };
-                    lock (m_sCaption)
-                    {
-                        sCaption = m_sCaption;
-                    }
-
-                    lock (m_sContent)
-                    {
-                        sContent = m_sContent;
-                    }
 
                     // Every state other than silent, including unexpected numbers from the
                     // message, shows the turbo picture.
