@@ -321,16 +321,17 @@ Imports Microsoft.Win32
     Public Function GetMCEVersion() As Single
         Dim MCEVersion As Single = 0.0!
         Try
-            Dim objMCEInstallKey As RegistryKey = Registry.LocalMachine.OpenSubKey(reg_MCEVersionKeyPath)
-            If objMCEInstallKey IsNot Nothing Then
-                Dim vMCEInfo As String = TryCast(objMCEInstallKey.GetValue(reg_IdentKey), String)
-                If Not (vMCEInfo Is Nothing) AndAlso vMCEInfo.Length <> 0 Then
-                    ' Invariant culture makes "3.1" parse the same on machines that use a comma as
-                    ' the decimal sign. Any failure leaves the result at 0.
-                    Dim newVersion As Single = Single.Parse(vMCEInfo, NumberFormatInfo.InvariantInfo)
-                    MCEVersion = newVersion
+            Using objMCEInstallKey As RegistryKey = Registry.LocalMachine.OpenSubKey(reg_MCEVersionKeyPath)
+                If objMCEInstallKey IsNot Nothing Then
+                    Dim vMCEInfo As String = TryCast(objMCEInstallKey.GetValue(reg_IdentKey), String)
+                    If Not (vMCEInfo Is Nothing) AndAlso vMCEInfo.Length <> 0 Then
+                        ' Invariant culture makes "3.1" parse the same on machines that use a comma as
+                        ' the decimal sign. Any failure leaves the result at 0.
+                        Dim newVersion As Single = Single.Parse(vMCEInfo, NumberFormatInfo.InvariantInfo)
+                        MCEVersion = newVersion
+                    End If
                 End If
-            End If
+            End Using
         Catch ex As Exception
             'Do Nothing on Error
         End Try
@@ -372,16 +373,17 @@ Imports Microsoft.Win32
     Public Function GetRegKeyValue(ByVal Path As String, ByVal Key As String, ByVal DefaultValue As String) As String
         Dim strResult As String = DefaultValue
         Try
-            Dim objMCEInstallKey As RegistryKey = Registry.LocalMachine.OpenSubKey(Path)
-            If objMCEInstallKey IsNot Nothing Then
-                Dim vMCEInfo As String = TryCast(objMCEInstallKey.GetValue(Key), String)
-                ' A missing value, a non-string value or an empty value all return the default.
-                If Not (vMCEInfo Is Nothing) Then
-                    If vMCEInfo.Length > 0 Then
-                        strResult = vMCEInfo
+            Using objMCEInstallKey As RegistryKey = Registry.LocalMachine.OpenSubKey(Path)
+                If objMCEInstallKey IsNot Nothing Then
+                    Dim vMCEInfo As String = TryCast(objMCEInstallKey.GetValue(Key), String)
+                    ' A missing value, a non-string value or an empty value all return the default.
+                    If Not (vMCEInfo Is Nothing) Then
+                        If vMCEInfo.Length > 0 Then
+                            strResult = vMCEInfo
+                        End If
                     End If
                 End If
-            End If
+            End Using
         Catch ex As Exception
             strResult = DefaultValue
         End Try
