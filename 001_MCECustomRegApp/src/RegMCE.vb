@@ -313,6 +313,7 @@ Imports Microsoft.Win32
                     pr.ExitCode.ToString)
         End If
         CallRegisterMCEApp = pr.ExitCode
+        pr.Close()
     End Function
 
 #End Region
