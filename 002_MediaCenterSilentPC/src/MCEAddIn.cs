@@ -18,7 +18,7 @@ namespace MediaCenter.SilentPC
         /// <summary>
         /// Starts at STATE_NONE, so nothing is shown until the first message arrives.
         /// </summary>
-        private static int m_nState = 2;
+        private static int m_nState = STATE_NONE;
         private static object m_oState = m_nState;
 
         private static AddInHost m_oAddInHost;
