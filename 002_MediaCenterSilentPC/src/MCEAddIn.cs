@@ -19,7 +19,7 @@ namespace MediaCenter.SilentPC
         /// Starts at STATE_NONE, so nothing is shown until the first message arrives.
         /// </summary>
         private static int m_nState = STATE_NONE;
-        private static object m_oState = m_nState;
+        private static object m_oStateLock = new object();
 
         private static AddInHost m_oAddInHost;
         private static bool m_blExit = false;
@@ -81,7 +81,7 @@ namespace MediaCenter.SilentPC
         /// </summary>
         public void SwitchState(int nSilent, string sCaption, string sContent)
         {
-            lock (m_oState)
+            lock (m_oStateLock)
             {
                 m_nState = nSilent;
                 m_sCaption = sCaption;
@@ -101,7 +101,7 @@ namespace MediaCenter.SilentPC
                 // Take the pending state with its caption and content and reset it to none in one
                 // step, so each message shows one dialog; if several messages arrive between polls,
                 // only the latest is shown.
-                lock (m_oState)
+                lock (m_oStateLock)
                 {
                     nState = m_nState;
                     m_nState = STATE_NONE;
