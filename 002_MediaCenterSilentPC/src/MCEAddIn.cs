@@ -125,7 +125,7 @@ namespace MediaCenter.SilentPC
                     else //State Turbo
                     {
                         m_oAddInHost.HostControl.Dialog(sContent, sCaption, oButtons, 5,
-                                        true, m_sPath + "\\Turbo.png", null); ;
+                                        true, m_sPath + "\\Turbo.png", null);
                     }
                 }
 
