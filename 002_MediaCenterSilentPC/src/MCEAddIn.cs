@@ -200,26 +200,21 @@ namespace MediaCenter.SilentPC
         {           
             if (m.Msg == WM_COPYDATA)
             {
-                COPYDATASTRUCT cpd = new COPYDATASTRUCT();
-                Type typeCpd = cpd.GetType();
-                cpd = (COPYDATASTRUCT)m.GetLParam(typeCpd);
+                COPYDATASTRUCT cpd = (COPYDATASTRUCT)m.GetLParam(typeof(COPYDATASTRUCT));
 
                 char[] buffer = new char[ 100 ];
                 // dwData carries a global atom whose name identifies the sender; only messages
                 // naming the expected tool are acted on.
-                uint ret = GlobalGetAtomName((short)(int)cpd.dwData, buffer, 100 );
+                GlobalGetAtomName((short)(int)cpd.dwData, buffer, 100 );
                 string sAppName = new string(buffer);
                 if (sAppName.CompareTo("BRIVERIA Silent PC") == 0)
                 {
-                    string sSplit = ";";
-                    char[] charSplit = sSplit.ToCharArray();
-
                     if (cpd.lpData != null)
                     {
                         // The payload is "mode;caption;content", for example "1;Quiet;Fans slowed"
                         // switches to silent. Fields after the third are dropped, so a semicolon
                         // inside the text cuts it short.
-                        string[] saSplit = cpd.lpData.Split(charSplit);
+                        string[] saSplit = cpd.lpData.Split(';');
 
                         int nSilent;
                         // Messages with fewer than three fields or a non-numeric mode are ignored.
