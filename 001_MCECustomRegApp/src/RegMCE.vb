@@ -328,8 +328,7 @@ Imports Microsoft.Win32
                     If Not (vMCEInfo Is Nothing) AndAlso vMCEInfo.Length <> 0 Then
                         ' Invariant culture makes "3.1" parse the same on machines that use a comma as
                         ' the decimal sign. Any failure leaves the result at 0.
-                        Dim newVersion As Single = Single.Parse(vMCEInfo, NumberFormatInfo.InvariantInfo)
-                        MCEVersion = newVersion
+                        MCEVersion = Single.Parse(vMCEInfo, NumberFormatInfo.InvariantInfo)
                     End If
                 End If
             End Using
@@ -414,8 +413,7 @@ Imports Microsoft.Win32
     Public Function GetContextString(ByVal KeyName As String, ByVal DefaultValue As String) As String
         Dim strResult As String = DefaultValue
         Try
-            Dim strValue As Object = Context.Parameters(KeyName)
-            strResult = CStr(strValue)
+            strResult = Context.Parameters(KeyName)
             If strResult Is Nothing Then
                 strResult = DefaultValue
             End If
