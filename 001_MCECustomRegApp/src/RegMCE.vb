@@ -134,7 +134,7 @@ Imports Microsoft.Win32
         Dim strFilePath As String
         Dim strAssemblyPath As String
         Dim iMCEVersion As Single
-        Dim strMCEKey As String
+        Dim strMCEFilePathBest As String
         Dim strMessage As String
         Dim bolCheckAdmin As Boolean
         Dim strParamInfo As String
@@ -154,7 +154,7 @@ Imports Microsoft.Win32
             ' Substring throw, and the install then fails through the general handler below.
             strAssemblyPath = strAssemblyPath.Substring(0, strAssemblyPath.LastIndexOf("\"))
             strAssemblyPath += IIf(strAssemblyPath.EndsWith("\"), "", "\")
-            strMCEKey = ""
+            strMCEFilePathBest = ""
             ' Read for both install and uninstall. It is 0 when Media Center is absent or its
             ' version cannot be read.
             iMCEVersion = GetMCEVersion()
@@ -178,16 +178,16 @@ Imports Microsoft.Win32
                             vbCrLf & "  Min Version : " & sngMinVersion.ToString("0.0") & _
                             vbCrLf & "  Max Version : " & sngMaxVersion.ToString("0.0"))
                 End If
-                strMCEKey = GetBestRegPath(strAssemblyPath & strFilePath, iMCEVersion, bolShowDebug)
+                strMCEFilePathBest = GetBestRegPath(strAssemblyPath & strFilePath, iMCEVersion, bolShowDebug)
             Else
                 ' Uninstall takes its settings from the state saved during install, not from the
                 ' command-line parameters.
                 bolInstallAllUsers = CBool(stateSaver.Item(flg_AllUsers))
                 bolShowDebug = CBool(stateSaver.Item(flg_ShowDebug))
-                strMCEKey = CStr(stateSaver.Item(flg_MCEFilePathBest))
+                strMCEFilePathBest = CStr(stateSaver.Item(flg_MCEFilePathBest))
                 If bolShowDebug Then
                     MsgBox(" Current Version : " & iMCEVersion.ToString("0.0") & _
-                            vbCrLf & "  Path : '" & strMCEKey.ToString & _
+                            vbCrLf & "  Path : '" & strMCEFilePathBest.ToString & _
                             "'" & vbCrLf & "  All Users : " & bolInstallAllUsers.ToString & _
                             vbCrLf & "  Force Admin : " & bolCheckAdmin.ToString)
                 End If
@@ -228,7 +228,7 @@ Imports Microsoft.Win32
                 stateSaver.Add(flg_AllUsers, bolInstallAllUsers)
                 stateSaver.Add(flg_ShowDebug, bolShowDebug)
                 If bolInstallMCE Then
-                    stateSaver.Add(flg_MCEFilePathBest, strMCEKey)
+                    stateSaver.Add(flg_MCEFilePathBest, strMCEFilePathBest)
                 Else
                     stateSaver.Add(flg_MCEFilePathBest, "")
                 End If
@@ -242,13 +242,13 @@ Imports Microsoft.Win32
                 Not (IsInstall) Then
                 ' An empty saved path fails this test, so a skipped registration is never
                 ' unregistered.
-                If strMCEKey.Length > 4 Then
+                If strMCEFilePathBest.Length > 4 Then
                     If bolShowDebug Then
                         MsgBox("Performing Action : " & IIf(IsInstall, "Installation", "Uninstall"))
                     End If
                     ' Any non-zero exit code from the tool counts as failure and aborts with an
                     ' InstallException.
-                    If CallRegisterMCEApp(IsInstall, bolInstallAllUsers, strMCEKey, bolShowDebug) <> 0 Then
+                    If CallRegisterMCEApp(IsInstall, bolInstallAllUsers, strMCEFilePathBest, bolShowDebug) <> 0 Then
                         Throw New InstallException("The Installer was unable to Register this Addin with Media Center")
                     Else
                         If bolShowDebug Then MsgBox("Installation Successfull")
