@@ -68,7 +68,6 @@ Imports Microsoft.Win32
 
     Public Function GetBestRegPath(ByVal BasePath As String, ByVal iMCEVersion As Single, ByVal ShowDebug As Boolean) As String
         Dim strVersion As String
-        Dim strFileName As String
         Dim strBasePath As String
         Dim strLanguageCode As String
         Dim NewPath As String
@@ -135,7 +134,6 @@ Imports Microsoft.Win32
         Dim strAssemblyPath As String
         Dim iMCEVersion As Single
         Dim strMCEFilePathBest As String
-        Dim strMessage As String
         Dim bolCheckAdmin As Boolean
         Dim strParamInfo As String
         Dim strKey As String
